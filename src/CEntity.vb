@@ -59,7 +59,7 @@ Public Class CEntity
 
     Public ReadOnly Property ModelIndex() As Int32
         Get
-            Return GetInt(getAddress(), EntityOffset.ModelID)
+            Return GetInt(EntityOffset.ModelID, getAddress())
         End Get
     End Property
 

@@ -190,9 +190,14 @@ Public Class CVehicle
         RPMSomething = &HC64
         IndicatorLeft = &HF6B
         IndicatorRight = &HF6C
+        accPedal2 = &H10C8
+        accPedal = &H10CC
         CurrentGear = &H10E0
+        GearCurr = &H10E0
         EngineSoundSmt = &H10E4
+        engineRPM = &H10E4
         RPMLockAt = &H10F0
+        GearForce = &H10F0
         EngineForward = &H10F4
         SoundBurning = &H1100
         CarMilage = &H1118
@@ -201,6 +206,7 @@ Public Class CVehicle
         LightIntensity = &H1330
         Horn = &H133C
         EngineSmth = &H1344
+        GearAuto = &H1354
     End Enum
 
     Public Enum WheelSurface

@@ -87,6 +87,13 @@ Module Common
         Return getRandomPedWithoutFlag
     End Function
 
+    ''' <summary>
+    ''' Writes the Single at that offset of the vehicle.
+    ''' </summary>
+    Public Sub SetValue(offset As CVehicle.EntityOffset, vehicle As GTA.Vehicle, value As Single)
+        Functions.SetFloat(offset, vehicle.MemoryAddress, value)
+    End Sub
+
     Public Function getCarHandle(Car As GTA.Vehicle) As Int32
         Return Car.Handle
     End Function

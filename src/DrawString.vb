@@ -49,6 +49,15 @@ Public Class DrawString
     End Function
 
     ''' <summary>
+    ''' A white label at a position given in screen fractions, as the scripts' HUD settings give it.
+    ''' </summary>
+    Public Shared Function AtScreenPercent(ByVal Position As Vector2, ByVal Font As Integer, ByVal Scale As Vector2) As DrawString
+        Dim at As Size = ScreenPercentToScreen(Position.X, Position.Y)
+        Return New DrawString With {.PositionX = at.Width, .PositionY = at.Height, .Font = Font, .ForeColor = Color.White,
+                                    .TextScaleWidth = Scale.X, .TextScaleHeight = Scale.Y}
+    End Function
+
+    ''' <summary>
     ''' Nothing resets each field to zero or False, so Shadow becomes Down (0), not None, and the
     ''' shadow stays on.
     ''' </summary>

@@ -34,6 +34,19 @@ Public Class Example
     Dim carCam As GTA.Camera
     Dim prevCar As GTA.Vehicle
 
+    Public Sub New()
+        KEY_GEAR_UP = Keys.PageUp
+        KEY_GEAR_DOWN = Keys.PageDown
+        KEY_AUTO_ENABLE = Keys.Home
+        HUD_GEAR_TEXT = "GEAR "
+        HUD_GEAR_DISPLAY = True
+        HUD_RPM_DISPLAY = True
+        HUD_SPEED_DISPLAY = True
+        GUI_GEAR = DrawString.AtScreenPercent(New Vector2(0.1, 0.8), 4, New Vector2(0.4, 0.6))
+        GUI_SPEED = DrawString.AtScreenPercent(New Vector2(0.1, 0.85), 4, New Vector2(0.4, 0.6))
+        GUI_RPM = DrawString.AtScreenPercent(New Vector2(0.1, 0.9), 4, New Vector2(0.4, 0.6))
+    End Sub
+
     ''' <summary>
     ''' Same shift rules as key-up, with button 8 for up and 7 for down. Example: from neutral (gear
     ''' 0, virtual 0), a down-shift gives (0, -1), which is reverse. An up-shift from reverse gives
@@ -231,6 +244,19 @@ Public Class Example
         Dim lockedGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.GearAuto, Driver.MemoryAddress)
 
     End Sub
+    ''' <summary>
+    ''' Draws the labels that changeGear fills, and the engine RPM, each where its HUD flag is on.
+    ''' </summary>
+    Private Sub drawHUD()
+        If HUD_GEAR_DISPLAY Then GUI_GEAR.DrawText()
+        If HUD_SPEED_DISPLAY Then GUI_SPEED.DrawText()
+        If HUD_RPM_DISPLAY Then
+            Dim Driver As GTA.base.iAddressableObject = Player.Character.CurrentVehicle
+            GUI_RPM.Text = "RPM " & Math.Round(Functions.GetFloat(CVehicle.VehicleOffset.engineRPM, Driver.MemoryAddress), 2)
+            GUI_RPM.DrawText()
+        End If
+    End Sub
+
     ''' <summary>
     ''' Writes Power to four fields spaced 368 bytes apart. The first two are written only when
     ''' GearAuto reads 0; the last two are always written.
