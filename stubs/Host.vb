@@ -75,6 +75,7 @@ Namespace GTA
             Timers.Clear()
             Commands.Clear()
             Clock = 0
+            Random = New Random()
             lastHandle = 0
             sounds = 0
             effects = 0
