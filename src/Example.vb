@@ -42,9 +42,10 @@ Public Class Example
         HUD_GEAR_DISPLAY = True
         HUD_RPM_DISPLAY = True
         HUD_SPEED_DISPLAY = True
-        GUI_GEAR = DrawString.AtScreenPercent(New Vector2(0.1, 0.8), 4, New Vector2(0.4, 0.6))
-        GUI_SPEED = DrawString.AtScreenPercent(New Vector2(0.1, 0.85), 4, New Vector2(0.4, 0.6))
-        GUI_RPM = DrawString.AtScreenPercent(New Vector2(0.1, 0.9), 4, New Vector2(0.4, 0.6))
+        RSIZE = New Vector2(0.4, 0.6)
+        GUI_GEAR = DrawString.AtScreenPercent(New Vector2(0.1, 0.8), 4, RSIZE)
+        GUI_SPEED = DrawString.AtScreenPercent(New Vector2(0.1, 0.85), 4, RSIZE)
+        GUI_RPM = DrawString.AtScreenPercent(New Vector2(0.1, 0.9), 4, RSIZE)
     End Sub
 
     ''' <summary>
