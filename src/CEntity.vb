@@ -92,9 +92,9 @@ Public Class CEntity
     End Property
     Public ReadOnly Property CollistionVector() As [GTA].Vector3
         Get
-            Dim x As Single = GetInt(EntityOffset.LastDamageVectorX, getAddress())
-            Dim y As Single = GetInt(EntityOffset.LastDamageVectorY, getAddress())
-            Dim z As Single = GetInt(EntityOffset.LastDamageVectorZ, getAddress())
+            Dim x As Single = GetFloat(EntityOffset.LastDamageVectorX, getAddress())
+            Dim y As Single = GetFloat(EntityOffset.LastDamageVectorY, getAddress())
+            Dim z As Single = GetFloat(EntityOffset.LastDamageVectorZ, getAddress())
 
             Dim newVectData As New GTA.Vector3(x, y, z)
             Return newVectData

@@ -74,7 +74,7 @@ Public Class CAutomobile
     Public Function getWheelInt(wheel As WheelOffset, Param As WheelOffset) As Integer
         Return Functions.GetInt(CUInt(Param + wheel), getAddress)
     End Function
-    Public Function getWheelFloat(wheel As WheelOffset, Param As WheelOffset) As Integer
+    Public Function getWheelFloat(wheel As WheelOffset, Param As WheelOffset) As Single
         Return Functions.GetFloat(CUInt(Param + wheel), getAddress)
     End Function
 
@@ -84,7 +84,7 @@ Public Class CAutomobile
     Public Function getCarInt(Param As VehicleOffset) As Integer
         Return Functions.GetInt(Param, getAddress)
     End Function
-    Public Function getCarFloat(Param As VehicleOffset) As Integer
+    Public Function getCarFloat(Param As VehicleOffset) As Single
         Return Functions.GetFloat(Param, getAddress)
     End Function
     ''' <summary>

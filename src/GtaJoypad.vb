@@ -74,7 +74,7 @@ Public Class GtaJoypad
     Public Const JOY_BUTTON_LEFT_1 As Integer = &H40S
     Public Const JOY_BUTTON_RIGHT_1 As Integer = &H80S
     Public Const JOY_BUTTON_START As Integer = &H200S
-    Public Const JOY_BUTTON_SELECT As Integer = &H200S
+    Public Const JOY_BUTTON_SELECT As Integer = &H100S
     Public Const JOY_BUTTON8 As Integer = &H400S
 
     ' Default values
@@ -115,9 +115,8 @@ Public Class GtaJoypad
 
     Sub NewStart(ByVal sender As Object, ByVal e As EventArgs) Handles JoyPadTimer.Tick
         ' Reads into the shared joy field, so the size and flags set in New are reused on every
-        ' tick.
-        joyGetPosEx(JoyPadID, joy)
-        HandleJoyPadInput(joy)
+        ' tick. A reading that fails (no pad, or unplugged) is not handled.
+        If joyGetPosEx(JoyPadID, joy) = 0 Then HandleJoyPadInput(joy)
     End Sub
 
     ''' <summary>
@@ -169,8 +168,7 @@ Public Class GtaJoypad
             Case 1
         End Select
         ' dwPOV is in hundredths of a degree clockwise from up. Held directions raise DPad on
-        ' every tick. The 13500 and 22500 diagonals raise only Down (2), while 4500 and 31500
-        ' raise both of their directions.
+        ' every tick. Each diagonal raises both of its directions.
         Select Case CInt(joyStickInfo.dwPOV)
             Case 0 'Button Up Pressed 
                 UpPressed = True
@@ -201,6 +199,7 @@ Public Class GtaJoypad
                 DownPressed = True
                 ClearedAll = False
                 RaiseEvent DPad(2, True)
+                RaiseEvent DPad(1, True)
             Case 18000 'Button Down Pressed 
                 LeftPressed = False
                 UpPressed = False
@@ -215,6 +214,7 @@ Public Class GtaJoypad
                 DownPressed = True
                 ClearedAll = False
                 RaiseEvent DPad(2, True)
+                RaiseEvent DPad(3, True)
             Case 27000 'Button Left Pressed 
                 RightPressed = False
                 UpPressed = False
@@ -247,22 +247,22 @@ Public Class GtaJoypad
         ' 0 and 65535 gives about 1.00003. There is no dead zone, so any reading other than 32767
         ' counts as movement. This branch raises only when the value changes. The Else branch
         ' raises a single 0 when the stick returns to exactly centre.
-        If ((joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> 0) And (joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> StickPositionX Then
+        If ((joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> 0) And CSng((joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767) <> StickPositionX Then
             StickPositionX = (joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
             RaiseEvent Analog_Sticks(0, StickPositionX)
         Else
-            If ((StickPositionX = ((joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)) = False) And StickPositionX <> 0 Then
+            If ((StickPositionX = CSng((joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)) = False) And StickPositionX <> 0 Then
 
                 StickPositionX = (joyStickInfo.dwXpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
                 RaiseEvent Analog_Sticks(0, StickPositionX)
 
             End If
         End If
-        If ((joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> 0) And (joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> StickPositionY Then
+        If ((joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767 <> 0) And CSng((joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767) <> StickPositionY Then
             StickPositionY = (joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
             RaiseEvent Analog_Sticks(1, StickPositionY)
         Else
-            If ((StickPositionY = ((joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)) = False) And StickPositionY <> 0 Then
+            If ((StickPositionY = CSng((joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)) = False) And StickPositionY <> 0 Then
 
                 StickPositionY = (joyStickInfo.dwYpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
                 RaiseEvent Analog_Sticks(1, StickPositionY)
@@ -278,39 +278,34 @@ Public Class GtaJoypad
 
             End If
         End If
-        ' AnalogueZ ends every tick holding the R value, because each case here overwrites
-        ' StickPositionZ. The Z update above only decides whether the zero event below fires.
         ' Event axis 2 is raised on every tick while R is off centre, with no change check.
+        ' StickPositionR only decides whether the zero event below fires.
         Select Case (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
             Case Is < 0 'Small to Left
-                StickPositionZ = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
+                StickPositionR = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
                 RaiseEvent Analog_Sticks(2, (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)
             Case Is > 0 'Small to Right
-                StickPositionZ = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
+                StickPositionR = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
                 RaiseEvent Analog_Sticks(2, (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767)
             Case 0
-                If ((joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767) = 0 And StickPositionZ <> 0 Then
-                    StickPositionZ = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
+                If ((joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767) = 0 And StickPositionR <> 0 Then
+                    StickPositionR = (joyStickInfo.dwRpos - JOY_BUTTON_MOVE_DEFAULT_ANALOG) / 32767
                     RaiseEvent Analog_Sticks(2, 0)
                 End If
         End Select
-        ' This is the only place the button latches clear, and only when no button at all is held.
-        ' Releasing one of two held buttons leaves both latched.
-        If joyStickInfo.dwButtonNumber = 0 Then
-            Button1Pressed = False
-            Button2Pressed = False
-            Button3Pressed = False
-            Button4Pressed = False
-            BackButton1Pressed = False
-            BackButton2Pressed = False
-            BackButton3Pressed = False
-            BackButton4Pressed = False
-            StartPressed = False
-            SelectPressed = False
-        End If
+        ' This is the only place the button latches clear: each one when its button is no longer held.
+        Button1Pressed = Button1Pressed And (joyStickInfo.dwButtons And JOY_BUTTON1) <> 0
+        Button2Pressed = Button2Pressed And (joyStickInfo.dwButtons And JOY_BUTTON2) <> 0
+        Button3Pressed = Button3Pressed And (joyStickInfo.dwButtons And JOY_BUTTON3) <> 0
+        Button4Pressed = Button4Pressed And (joyStickInfo.dwButtons And JOY_BUTTON4) <> 0
+        BackButton1Pressed = BackButton1Pressed And (joyStickInfo.dwButtons And JOY_BUTTON_LEFT_2) <> 0
+        BackButton2Pressed = BackButton2Pressed And (joyStickInfo.dwButtons And JOY_BUTTON_RIGHT_2) <> 0
+        BackButton3Pressed = BackButton3Pressed And (joyStickInfo.dwButtons And JOY_BUTTON_LEFT_1) <> 0
+        BackButton4Pressed = BackButton4Pressed And (joyStickInfo.dwButtons And JOY_BUTTON_RIGHT_1) <> 0
+        StartPressed = StartPressed And (joyStickInfo.dwButtons And JOY_BUTTON_START) <> 0
+        SelectPressed = SelectPressed And (joyStickInfo.dwButtons And JOY_BUTTON_SELECT) <> 0
         ' Exact match on the whole bitmask, so only a single held button reaches a case. Chords
-        ' such as &H3 match nothing, so their latches stay as they were until dwButtonNumber drops
-        ' to 0.
+        ' such as &H3 match nothing, so their latches stay as they were until released.
         Select Case CInt(joyStickInfo.dwButtons)
             Case JOY_BUTTON1 '#1 Button Pressed
                 If joyStickInfo.dwButtonNumber = 1 Then
@@ -344,18 +339,21 @@ Public Class GtaJoypad
                         RaiseEvent ButtonDown(4)
                     End If
                 End If
-            ' There is no latch check here or for mask &H20, so these raise on every tick while
-            ' held.
             Case JOY_BUTTON_LEFT_2 'Back Left Button
                 If joyStickInfo.dwButtonNumber = 1 Then
-                    RaiseEvent JoystickButtonPressed(5, -1)
-                    RaiseEvent ButtonDown(5)
+                    If BackButton1Pressed = False Then
+                        BackButton1Pressed = True
+                        RaiseEvent JoystickButtonPressed(5, -1)
+                        RaiseEvent ButtonDown(5)
+                    End If
                 End If
             Case JOY_BUTTON_RIGHT_2 'Back Right Button
                 If joyStickInfo.dwButtonNumber = 1 Then
-                    BackButton2Pressed = True
-                    RaiseEvent JoystickButtonPressed(6, -1)
-                    RaiseEvent ButtonDown(6)
+                    If BackButton2Pressed = False Then
+                        BackButton2Pressed = True
+                        RaiseEvent JoystickButtonPressed(6, -1)
+                        RaiseEvent ButtonDown(6)
+                    End If
                 End If
             Case JOY_BUTTON_LEFT_1 'Return Button (Top Left)
                 If joyStickInfo.dwButtonNumber = 1 Then
@@ -373,9 +371,7 @@ Public Class GtaJoypad
                         RaiseEvent ButtonDown(8)
                     End If
                 End If
-            ' Mask &H100 is matched literally and sets SelectPressed with index 9.
-            ' JOY_BUTTON_SELECT shares &H200 with JOY_BUTTON_START, which is the value handled
-            ' below.
+            ' Mask &H100 (JOY_BUTTON_SELECT) is matched literally and sets SelectPressed with index 9.
             Case 256 'Back Button
                 If joyStickInfo.dwButtonNumber = 1 Then
                     If SelectPressed = False Then
@@ -508,6 +504,7 @@ Public Class GtaJoypad
     Private StickPositionX As Single = 0.0F
     Private StickPositionY As Single = 0.0F
     Private StickPositionZ As Single = 0.0F
+    Private StickPositionR As Single = 0.0F
     Private Widgen As Boolean = False
     Public ReadOnly Property AnalogueX() As Single
         Get

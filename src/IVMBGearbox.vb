@@ -117,6 +117,11 @@ Partial Public Class IVMBGearbox
                     CURRENT_GEAR += 1
                 End If
                 VIRTUAL_GEAR += 1
+                ' As with the keyboard, both counters stop at GEAR_MAX.
+                If CURRENT_GEAR > GEAR_MAX Then
+                    CURRENT_GEAR = GEAR_MAX
+                    VIRTUAL_GEAR = GEAR_MAX
+                End If
                 GEAR_SWITCHING = False
                 gearSound("")
             Case KEY_GEAR_DOWN_JOY
@@ -240,7 +245,7 @@ Partial Public Class IVMBGearbox
                     ' failed upshift needs a new key press.
                     If (Player.Character.CurrentVehicle.EngineHealth < 100 And Common.getRandomIntegerInRange(0, 100) > 50) Or (CLUTCH_ENABLED = True And Clutch() = False) Then
 
-                        gearSound(GEAR_DAMAGE_SOUND, 2)
+                        gearSound(GEAR_DAMAGE_SOUND, soundID2)
                         Return
                     End If
                 End If
@@ -266,7 +271,7 @@ Partial Public Class IVMBGearbox
                     ' point, so a failed downshift leaves it armed.
                     If (Player.Character.CurrentVehicle.EngineHealth < 100 And Common.getRandomIntegerInRange(0, 100) > 50) Or (CLUTCH_ENABLED = True And Clutch() = False) Then
 
-                        gearSound(GEAR_DAMAGE_SOUND, 2)
+                        gearSound(GEAR_DAMAGE_SOUND, soundID2)
                         Return
                     End If
                 End If
@@ -403,7 +408,7 @@ Partial Public Class IVMBGearbox
                             ' shift needs the timer above 10400.
                             LAST_TIME = Common.getTimerA() + SHIFT_TIME
                             If DAMAGE_ENABLED AndAlso Player.Character.isSittingInVehicle AndAlso (Player.Character.CurrentVehicle.EngineHealth < 100 And Common.getRandomIntegerInRange(0, 100) > 50) Then
-                                gearSound(GEAR_DAMAGE_SOUND, 2)
+                                gearSound(GEAR_DAMAGE_SOUND, soundID2)
                             Else
                                 CURRENT_GEAR += 1
                                 NEXT_GEAR = CURRENT_GEAR
@@ -429,7 +434,7 @@ Partial Public Class IVMBGearbox
                 If Common.getTimerA() > LAST_TIME And CURRENT_GEAR > 1 Then
                     LAST_TIME = Common.getTimerA() + SHIFT_TIME
                     If DAMAGE_ENABLED AndAlso Player.Character.isSittingInVehicle AndAlso (Player.Character.CurrentVehicle.EngineHealth < 100 And Common.getRandomIntegerInRange(0, 100) > 50) Then
-                        gearSound(GEAR_DAMAGE_SOUND, 2)
+                        gearSound(GEAR_DAMAGE_SOUND, soundID2)
                     Else
                         pMetal = False
                         CURRENT_GEAR -= 1
@@ -782,7 +787,6 @@ DETECT:
                     Functions.SetByte(4320, Vehicle.MemoryAddress, CURRENT_GEAR)
                 End If
                 If GEAR_ENABLED Then
-                    Game.DisplayText("ERROR")
 
                     If GEAR_SWITCHING = True Then
                         If CURRENT_GEAR <= CurrentGear Then
@@ -1114,6 +1118,6 @@ DETECT:
         If noSound Then
             Return
         End If
-        gearSound("HEADLAMP_SWITCH_OFF_END_WRAPPER", 2)
+        gearSound("HEADLAMP_SWITCH_OFF_END_WRAPPER", soundID2)
     End Sub
 End Class

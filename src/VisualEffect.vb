@@ -40,9 +40,9 @@ Public Class VisualEffect
     Public Sub StartOnPedBone(EffectName As String, TargetPed As Ped, Bone As GTA.Bone, Optional ByVal Offset As GTA.Vector3 = Nothing, Optional Size As Single = 1.0, Optional Rotation As Vector3 = Nothing)
         Dim Message As Integer
         If Not Rotation = Nothing Then
-            Message = [Function].Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, 0, 0, 0, 0, Rotation.X, Rotation.Y, CInt(Bone), Size)
+            Message = [Function].Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, 0, Rotation.X, Rotation.Y, CInt(Bone), Size)
         Else
-            Message = [Function].Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, 0, 0, 0, 0, 1000.0F, 0, CInt(Bone), Size)
+            Message = [Function].Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, 0, 1000.0F, 0, CInt(Bone), Size)
         End If
 
         If Not Message = -1 Then

@@ -1,4 +1,4 @@
-/* Stand-in for Windows' winmm.dll, which can't be had here: one joystick whose state SetPad
+/* Stand-in for Windows' winmm.dll, which can't be had here: one joystick (pad 0) whose state SetPad
    sets (the stand-in host's "pad" command and the tests call it), read by joyGetPosEx as
    GtaJoypad calls it. Built by stubs/ScriptHookDotNet.vbproj into libwinmm.so. */
 
@@ -13,7 +13,8 @@ static JOYINFOEX pad = { 0, 0, 32767, 32767, 32767, 32767, 32767, 32767, 0, 0, 6
 int joyGetPosEx(unsigned int id, JOYINFOEX *info)
 {
     int size = info->dwSize, flags = info->dwFlags;
-    (void)id;
+    if (id != 0)
+        return 167; /* JOYERR_UNPLUGGED: only pad 0 is connected */
     *info = pad;
     info->dwSize = size;
     info->dwFlags = flags;

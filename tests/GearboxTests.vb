@@ -20,7 +20,7 @@ Public Class GearboxTests
         Assert.Contains("MANUAL GEARBOX ENABLED", Run("tick", "press M", "tick"))
         Run("down E", "tick")
         Assert.Equal(0, Gear())
-        Run("up E", "press E", "tick")
+        Assert.DoesNotContain("ERROR", Run("up E", "press E", "tick"))
         Assert.Equal(2, Gear())
         Assert.Contains("MANUAL GEARBOX DISABLED", Run("press M", "tick"))
     End Sub
@@ -64,6 +64,10 @@ Public Class GearboxTests
         Assert.Equal(2, Gear())
         Run("pad 64 1", "tick")
         Assert.Equal(1, Gear())
+        For shift = 1 To 6
+            Run("pad 0 0", "tick", "pad 128 1", "tick")
+        Next
+        Assert.Equal(5, Gear())
     End Sub
 
     <Fact>

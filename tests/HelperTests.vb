@@ -21,12 +21,23 @@ Public Class HelperTests
         Assert.Equal(640.0F, byHandle.Health)
         Assert.Equal(1234, byHandle.ModelIndex)
         Assert.Equal(CEntity.EntityType.Vehicle, New CEntity(0, Car.MemoryAddress).ClassType)
+        Functions.SetFloat(&H190, Car.MemoryAddress, 1.5)
+        Functions.SetFloat(&H198, Car.MemoryAddress, -2.25)
+        Assert.Equal(New Vector3(1.5, 0, -2.25), byHandle.CollistionVector)
 
         Dim vehicle As New CVehicle(Car)
         vehicle.GasTankHealth = 321
         Assert.Equal(321.0F, Functions.GetFloat(&H1128, Car.MemoryAddress))
-        Call New CAutomobile(Car.Handle).setWheelFloat(CAutomobile.SelectedWheel.RearLeft, CAutomobile.WheelOffset.WheelFriction, 2.5)
+        Dim automobile As New CAutomobile(Car.Handle)
+        automobile.setWheelFloat(CAutomobile.SelectedWheel.RearLeft, CAutomobile.WheelOffset.WheelFriction, 2.5)
         Assert.Equal(2.5F, Functions.GetFloat(&H16B8, Car.MemoryAddress))
+        Assert.Equal(2.5F, automobile.getWheelFloat(CAutomobile.SelectedWheel.RearLeft, CAutomobile.WheelOffset.WheelFriction))
+        vehicle.HeadLightsIntensity = 0.75
+        Assert.Equal(0.75F, automobile.getCarFloat(CAutomobile.VehicleOffset.LightIntensity))
+        automobile.setWheelFloat(CAutomobile.SelectedWheel.RearLeft, CAutomobile.WheelOffset.WheelCurrentZ, 0.3)
+        automobile.setWheelFloat(CAutomobile.SelectedWheel.RearRight, CAutomobile.WheelOffset.WheelSuspStif, 0.6)
+        Assert.Equal(0.3F, Functions.GetFloat(CVehicle.EntityOffset.Wheel1CurrentZ, Car.MemoryAddress))
+        Assert.Equal(0.6F, Functions.GetFloat(CVehicle.EntityOffset.Wheel3SuspStif, Car.MemoryAddress))
         For Each view As CVehicle In {New CBike(Car), New CBoat(Car.Handle), New CHeli(Car), New CVehicle(0, Car.MemoryAddress)}
             Assert.Equal(Car.MemoryAddress, view.Address)
         Next
@@ -83,8 +94,8 @@ Public Class HelperTests
         Assert.Equal({"START_PTFX fire 1 2 3 1 1 1 1", "EVOLVE_PTFX fade 1", "STOP_PTFX 1"}, Host.Calls.Select(Function(c) c.ToString()))
 
         Dim blood As New VisualEffect()
-        blood.StartOnPedBone("blood", Host.Player.Character, Bone.Head)
-        Assert.Equal(1000.0F, CallsNamed("START_PTFX_ON_PED_BONE")(0).Arguments(6))
+        blood.StartOnPedBone("blood", Host.Player.Character, Bone.Head, New Vector3(0.1, 0.2, 0.3))
+        Assert.Equal({0.1F, 0.2F, 0.3F, 0, 1000.0F}, CallsNamed("START_PTFX_ON_PED_BONE")(0).Arguments.Skip(2).Take(5))
         Dim smoke As New VisualEffect()
         smoke.StartOnVehicle("smoke", Car)
         Dim spark As New VisualEffect()
@@ -120,13 +131,20 @@ Public Class HelperTests
         Host.SetPad(0, 0, 65535, 32767, 32767)
         Host.Tick()
         Assert.False(pad.Button1)
-        Host.SetPad(&H80, 1, 65535, 32767, 32767)
+        For Each button In {&H80, &H10, &H20}
+            Host.SetPad(button, 1, 65535, 32767, 32767)
+            Host.Tick()
+            Host.Tick()
+        Next
+        Assert.Equal({1, 8, 5, 6}, downs)
+        Assert.True(pad.BackButton2)
+        Host.SetPad(&H10, 1, 65535, 32767, 32767)
         Host.Tick()
-        Assert.Equal({1, 8}, downs)
+        Assert.True(pad.BackButton1)
         pad.Clear()
         Host.SetPad(2, 1, 65535, 32767, 32767)
         Host.Tick()
-        Assert.Equal({1, 8}, downs)
+        Assert.Equal({1, 8, 5, 6, 5}, downs)
     End Sub
 
     <Fact>
@@ -134,12 +152,15 @@ Public Class HelperTests
         Dim pad As New GtaJoypad(0)
         Dim downs As New List(Of Integer)
         AddHandler pad.ButtonDown, Sub(button) downs.Add(button)
+        Host.SetPad(1, 1, 65535, 32767, 32767)
+        Host.Tick()
         Host.SetPad(3, 2, 65535, 32767, 32767)
         Host.Tick()
-        Assert.Empty(downs)
+        Assert.Equal({1}, downs)
         Host.SetPad(2, 1, 65535, 32767, 32767)
         Host.Tick()
-        Assert.Equal({2}, downs)
+        Assert.Equal({1, 2}, downs)
+        Assert.False(pad.Button1)
     End Sub
 
     <Fact>
@@ -149,11 +170,14 @@ Public Class HelperTests
         Dim sticks As New List(Of String)
         AddHandler pad.DPad, Sub(direction, state) hat.Add(direction)
         AddHandler pad.Analog_Sticks, Sub(axis, strength) sticks.Add(axis & ":" & strength)
+        Dim unplugged As New GtaJoypad(1)
+        AddHandler unplugged.DPad, Sub(direction, state) hat.Add(direction)
+        AddHandler unplugged.Analog_Sticks, Sub(axis, strength) sticks.Add(axis & ":" & strength)
         For Each pov In {4500, 13500, 27000, 65535, 65535}
             Host.SetPad(0, 0, pov, 0, 32767)
             Host.Tick()
         Next
-        Assert.Equal({0, 1, 2, 3, -1}, hat)
+        Assert.Equal({0, 1, 2, 1, 3, -1}, hat)
         Assert.Equal({"0:-1"}, sticks)
         Host.SetPad(0, 0, 65535, 32767, 32767)
         Host.Tick()
