@@ -107,26 +107,3 @@ Public Class CAutomobile
         Address = 0
     End Sub
 End Class
-
-
-Public Class CBoat
-    Inherits CVehicle
-    Public Sub New(boatHandle As Integer)
-        MyBase.New(boatHandle)
-    End Sub
-
-    Public Sub New(boat As GTA.Vehicle)
-        MyBase.New(boat)
-    End Sub
-End Class
-
-Public Class CHeli
-    Inherits CVehicle
-    Public Sub New(HeliHandle As Integer)
-        MyBase.New(HeliHandle)
-    End Sub
-
-    Public Sub New(Heli As GTA.Vehicle)
-        MyBase.New(Heli)
-    End Sub
-End Class
