@@ -53,7 +53,7 @@ Public Class Example
     ''' 0, virtual 0), a down-shift gives (0, -1), which is reverse. An up-shift from reverse gives
     ''' (0, 0), because CURRENT_GEAR only rises when VIRTUAL_GEAR was already 0 or more.
     ''' </summary>
-    Public Sub ss(button As Integer)
+    Public Sub joystick_ButtonDown(button As Integer)
         Select Case button
             Case 8
                 If VIRTUAL_GEAR >= 0 Then CURRENT_GEAR += 1
@@ -83,7 +83,7 @@ Public Class Example
     ''' shifts once. Turning the gearbox off releases the wheels with power 0; turning it on returns
     ''' at once.
     ''' </summary>
-    Private Sub _KeyDown(sender As Object, e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub Example_KeyDown(sender As Object, e As GTA.KeyEventArgs) Handles Me.KeyDown
         Dim Remove As New Collections.ObjectModel.Collection(Of Vector3)
         Dim Owner As GTA.base.iAddressableObject
 
@@ -103,7 +103,7 @@ Public Class Example
         End Select
     End Sub
 
-    Private Sub MemBiteExample_KeyUp(sender As Object, e As GTA.KeyEventArgs) Handles Me.KeyUp
+    Private Sub Example_KeyUp(sender As Object, e As GTA.KeyEventArgs) Handles Me.KeyUp
         Select Case e.Key
             Case KEY_GEAR_UP
                 If VIRTUAL_GEAR >= 0 Then CURRENT_GEAR += 1
@@ -123,7 +123,7 @@ Public Class Example
                 End Select
         End Select
     End Sub
-    Private Sub ZallaRoTest3_Tick(sender As Object, e As EventArgs) Handles MyBase.Tick
+    Private Sub Example_Tick(sender As Object, e As EventArgs) Handles MyBase.Tick
         If Player.Character.isSittingInVehicle Then
             changeGear()
             drawHUD()

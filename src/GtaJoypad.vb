@@ -113,14 +113,14 @@ Public Class GtaJoypad
     ''' </summary>
     Private WithEvents JoyPadTimer As GTA.Timer = New GTA.Timer(1)
 
-    Sub NewStart(ByVal sender As Object, ByVal e As EventArgs) Handles JoyPadTimer.Tick
+    Sub JoyPadTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles JoyPadTimer.Tick
         ' Reads into the shared joy field, so the size and flags set in New are reused on every
         ' tick. A reading that fails (no pad, or unplugged) is not handled.
         If joyGetPosEx(JoyPadID, joy) = 0 Then HandleJoyPadInput(joy)
     End Sub
 
     ''' <summary>
-    ''' Setting the WithEvents field to Nothing detaches NewStart. A second call finds no timer and
+    ''' Setting the WithEvents field to Nothing detaches JoyPadTimer_Tick. A second call finds no timer and
     ''' fails on Stop. The instance cannot be restarted afterwards.
     ''' </summary>
     Public Sub Clear()

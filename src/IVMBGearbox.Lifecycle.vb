@@ -12,8 +12,8 @@ Partial Public Class IVMBGearbox
         joystick = New GtaJoypad(0)
         firstSound(1)
         firstSound(2)
-        AddHandler KeyDown, AddressOf _KeyDown
-        AddHandler KeyUp, AddressOf MemBiteExample_KeyUp
+        AddHandler KeyDown, AddressOf IVMBGearbox_KeyDown
+        AddHandler KeyUp, AddressOf IVMBGearbox_KeyUp
         BindConsoleCommand("map", AddressOf map)
         BindConsoleCommand("save", AddressOf save)
         BindConsoleCommand("dohash", AddressOf dohash)

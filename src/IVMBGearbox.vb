@@ -103,7 +103,7 @@ Partial Public Class IVMBGearbox
     Public Shared CURRENT_GEAR As Byte = 0
     Public Shared VIRTUAL_GEAR As Integer = 0
 
-    Public Sub ss(ByVal button As Integer) Handles joystick.ButtonDown
+    Public Sub joystick_ButtonDown(ByVal button As Integer) Handles joystick.ButtonDown
         ' While mapping, the button is recorded but still acts as a shift button below.
         If MAPPING_ON Then
             MAPPED_JOY = button
@@ -145,7 +145,7 @@ Partial Public Class IVMBGearbox
     Public Sub ss2e(ByVal Axis As Single, ByVal State As Single)
     End Sub
 
-    Private Sub _KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
+    Private Sub IVMBGearbox_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
         Dim Points As New Collections.ObjectModel.Collection(Of Vector3)
         ' While mapping, every key except Enter is captured and nothing else runs. Enter passes
         ' through so mapThisKey can read it as the confirmation, which also means Enter can never
@@ -223,7 +223,7 @@ Partial Public Class IVMBGearbox
         Return False
     End Function
     Private GEAR_ENABLED
-    Private Sub MemBiteExample_KeyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
+    Private Sub IVMBGearbox_KeyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
         If MAPPING_ON = True And e.Key <> Keys.Enter Then
             MAPPED_KEY = CInt(e.Key)
             Return
