@@ -72,10 +72,10 @@ Public Class CAutomobile
         Return Functions.GetByte(Param + wheel, getAddress)
     End Function
     Public Function getWheelInt(wheel As WheelOffset, Param As WheelOffset) As Integer
-        Return Functions.GetInt(CUInt(Param + wheel), getAddress)
+        Return Functions.GetInt(Param + wheel, getAddress)
     End Function
     Public Function getWheelFloat(wheel As WheelOffset, Param As WheelOffset) As Single
-        Return Functions.GetFloat(CUInt(Param + wheel), getAddress)
+        Return Functions.GetFloat(Param + wheel, getAddress)
     End Function
 
     Public Function getCarByte(Param As VehicleOffset) As Byte

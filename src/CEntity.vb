@@ -96,8 +96,7 @@ Public Class CEntity
             Dim y As Single = GetFloat(EntityOffset.LastDamageVectorY, getAddress())
             Dim z As Single = GetFloat(EntityOffset.LastDamageVectorZ, getAddress())
 
-            Dim newVectData As New GTA.Vector3(x, y, z)
-            Return newVectData
+            Return New GTA.Vector3(x, y, z)
         End Get
     End Property
     Public ReadOnly Property ClassType() As EntityType

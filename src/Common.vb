@@ -4,7 +4,7 @@ Option Infer On
 
 Module Common
     Public Function getTimerA() As Int32
-        Return CInt(GTA.Native.Function.Call(Of Integer)("TIMERA"))
+        Return GTA.Native.Function.Call(Of Integer)("TIMERA")
     End Function
     Public Sub setTimeOfDay(Hour As Int32, Minute As Int32)
         GTA.Native.Function.Call("SET_TIME_OF_DAY", Hour, Minute)
@@ -36,13 +36,13 @@ Module Common
 
     Public Function getDefaultCopModel() As GTA.Model
         Dim CurrentCopModel As New GTA.Native.Pointer(GetType(GTA.Model))
-        ' The model arrives through the out pointer, and nRetCop plays no part in the result.
-        Dim nRetCop As Integer = GTA.Native.Function.Call(Of Integer)("GET_CURRENT_BASIC_COP_MODEL", CurrentCopModel)
+        ' The model arrives through the out pointer, and the call's own return value is discarded.
+        GTA.Native.Function.Call(Of Integer)("GET_CURRENT_BASIC_COP_MODEL", CurrentCopModel)
         Return CType(CurrentCopModel.Value, GTA.Model)
     End Function
     Public Function getCurrentCopModel() As GTA.Model
         Dim CurrentCopModel As New GTA.Native.Pointer(GetType(GTA.Model))
-        Dim nRetCop As Integer = GTA.Native.Function.Call(Of Integer)("GET_CURRENT_COP_MODEL", CurrentCopModel)
+        GTA.Native.Function.Call(Of Integer)("GET_CURRENT_COP_MODEL", CurrentCopModel)
         Return CType(CurrentCopModel.Value, GTA.Model)
     End Function
 

@@ -36,14 +36,14 @@ Public Class DrawString
     End Enum
 
     Public Shared Function ScreenPercentToScreen(ByVal X As Single, ByVal Y As Single) As Size
-        Dim onex As Single = CType(Game.Resolution.Width, Double) / 100
-        Dim oney As Single = CType(Game.Resolution.Height, Double) / 100
+        Dim onex As Single = Game.Resolution.Width / 100
+        Dim oney As Single = Game.Resolution.Height / 100
         ' X and Y are screen fractions: X=0.5 at 1280 wide gives 640.
         Return New Size With {.Width = CInt(X * onex * 100), .Height = CInt(Y * oney * 100)}
     End Function
     Public Shared Function ScreenPositionToScreenPercent(ByVal X As Integer, ByVal Y As Integer) As Vector2
-        Dim onex As Single = CType(Game.Resolution.Width, Double) / 100
-        Dim oney As Single = CType(Game.Resolution.Height, Double) / 100
+        Dim onex As Single = Game.Resolution.Width / 100
+        Dim oney As Single = Game.Resolution.Height / 100
         ' Inverse of ScreenPercentToScreen: 640 at 1280 wide gives 0.5.
         Return New Vector2 With {.X = X / onex / 100, .Y = Y / oney / 100}
     End Function
@@ -84,9 +84,7 @@ Public Class DrawString
     Public Sub DrawText()
         Dim width As Single
         Dim lines As Integer
-        Dim pointer As New Native.Pointer(GetType(Integer))
-        Dim NewPoint As New PointF(CType(Me.PositionX, Single), CType(Me.PositionY, Single))
-        Dim textlocation As Vector2 = DrawString.ScreenPositionToScreenPercent(NewPoint.X, NewPoint.Y)
+        Dim textlocation As Vector2 = DrawString.ScreenPositionToScreenPercent(Me.PositionX, Me.PositionY)
         Native.Function.Call("SET_TEXT_FONT", {Me.Font})
         Native.Function.Call("SET_TEXT_CENTRE", {Me.CentreText})
         ' Only None turns the shadow off; every other direction sends the same shadow settings.
@@ -107,22 +105,19 @@ Public Class DrawString
             Native.Function.Call("SET_TEXT_EDGE", {0, 0, 0, 0, Me.EdgeColor.A})
         End If
         ' The width is measured first so the text can be shifted left by half of it when drawn.
-        width = CType(Native.Function.Call(Of Single)("GET_STRING_WIDTH_WITH_STRING", {"STRING", Me.Text}), Single)
+        width = Native.Function.Call(Of Single)("GET_STRING_WIDTH_WITH_STRING", {"STRING", Me.Text})
         If Me.Background Then
-            Dim newpoint2 As Vector2 = DrawString.ScreenPositionToScreenPercent(Me.PositionX, Me.PositionY)
             ' Text must not be Nothing here. "a~n~b" splits into 3 pieces, giving lines = 4.
             lines = Me.Text.Split(New String() {"~"}, StringSplitOptions.None).Count + 1
             If Me.Rectangle.Width > 0 Then
                 ' A width of 200 becomes 0.2 in the call.
-                Native.Function.Call("DRAW_RECT", {newpoint2.X, newpoint2.Y + (((Me.TextScaleHeight) / 75) * lines), Me.Rectangle.Width / 1000, Me.Rectangle.Height / 1000, Me.BackColor.R, Me.BackColor.G, Me.BackColor.B, Me.BackColor.A})
+                Native.Function.Call("DRAW_RECT", {textlocation.X, textlocation.Y + (((Me.TextScaleHeight) / 75) * lines), Me.Rectangle.Width / 1000, Me.Rectangle.Height / 1000, Me.BackColor.R, Me.BackColor.G, Me.BackColor.B, Me.BackColor.A})
             Else
                 ' A measured width of 0.2 gives a box 0.27 wide. The height uses LineCount, not
                 ' the computed lines.
-                Native.Function.Call("DRAW_RECT", {newpoint2.X, newpoint2.Y + (((Me.TextScaleHeight) / 100) * lines), width + (width / 100 * 10) + 0.05, ((Me.TextScaleHeight / 10) * Me.LineCount), Me.BackColor.R, Me.BackColor.G, Me.BackColor.B, Me.BackColor.A})
+                Native.Function.Call("DRAW_RECT", {textlocation.X, textlocation.Y + (((Me.TextScaleHeight) / 100) * lines), width + (width / 100 * 10) + 0.05, ((Me.TextScaleHeight / 10) * Me.LineCount), Me.BackColor.R, Me.BackColor.G, Me.BackColor.B, Me.BackColor.A})
             End If
         End If
         Native.Function.Call("DISPLAY_TEXT_WITH_LITERAL_STRING", {textlocation.X - width / 2, textlocation.Y, "STRING", Me.Text})
-        NewPoint = Nothing
-        textlocation = Nothing
     End Sub
 End Class

@@ -63,7 +63,6 @@ Public Class Example
                 GEAR_SWITCHING = False
                 VIRTUAL_GEAR -= 1
                 If VIRTUAL_GEAR <= -1 Then VIRTUAL_GEAR = -1
-                Dim LV As Integer = CURRENT_GEAR
                 Select Case CURRENT_GEAR
                     Case 0
                         CURRENT_GEAR = 0
@@ -84,7 +83,6 @@ Public Class Example
     ''' at once.
     ''' </summary>
     Private Sub Example_KeyDown(sender As Object, e As GTA.KeyEventArgs) Handles Me.KeyDown
-        Dim Remove As New Collections.ObjectModel.Collection(Of Vector3)
         Dim Owner As GTA.base.iAddressableObject
 
         Select Case e.Key
@@ -113,7 +111,6 @@ Public Class Example
                 GEAR_SWITCHING = False
                 VIRTUAL_GEAR -= 1
                 If VIRTUAL_GEAR <= -1 Then VIRTUAL_GEAR = -1
-                Dim LV As Integer = CURRENT_GEAR
                 Select Case CURRENT_GEAR
                     Case 0
                         CURRENT_GEAR = 0
@@ -242,8 +239,6 @@ Public Class Example
             GUI_SPEED.Text = relspeed
         End If
 
-        Dim lockedGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.GearAuto, Driver.MemoryAddress)
-
     End Sub
     ''' <summary>
     ''' Draws the labels that changeGear fills, and the engine RPM, each where its HUD flag is on.
@@ -309,23 +304,13 @@ Public Class Example
     ''' RESTORE_DEFAULT is set or the vehicle no longer exists.
     ''' </summary>
     Public Sub PimpMyRide(v As GTA.Vehicle)
-        Dim a As Single
         Dim iterator As Integer
         Dim offset As CVehicle.EntityOffset
-        Dim r As Vector3
-        Dim Owner As GTA.base.iAddressableObject
 
         If RESTORE_DEFAULT = True Then Exit Sub
         If Not Game.Exists(v) Then Exit Sub
 
         [Function].Call("FIX_CAR", v)
-        a = 0
-        Dim f As CVehicle.EntityOffset
-        f = Nothing
-        r = v.Model.GetDimensions
-
-
-        Owner = v
 
         iterator = 0
         For Each offset In SaveValues.SavedParameters

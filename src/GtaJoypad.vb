@@ -169,7 +169,7 @@ Public Class GtaJoypad
         End Select
         ' dwPOV is in hundredths of a degree clockwise from up. Held directions raise DPad on
         ' every tick. Each diagonal raises both of its directions.
-        Select Case CInt(joyStickInfo.dwPOV)
+        Select Case joyStickInfo.dwPOV
             Case 0 'Button Up Pressed 
                 UpPressed = True
                 LeftPressed = False
@@ -306,7 +306,7 @@ Public Class GtaJoypad
         SelectPressed = SelectPressed And (joyStickInfo.dwButtons And JOY_BUTTON_SELECT) <> 0
         ' Exact match on the whole bitmask, so only a single held button reaches a case. Chords
         ' such as &H3 match nothing, so their latches stay as they were until released.
-        Select Case CInt(joyStickInfo.dwButtons)
+        Select Case joyStickInfo.dwButtons
             Case JOY_BUTTON1 '#1 Button Pressed
                 If joyStickInfo.dwButtonNumber = 1 Then
                     If Button1Pressed = False Then

@@ -108,7 +108,6 @@ Partial Public Class IVMBGearbox
         If MAPPING_ON Then
             MAPPED_JOY = button
         End If
-        Dim s As Integer
         Select Case button
             Case KEY_GEAR_UP_JOY
                 ' From reverse (VIRTUAL_GEAR -1) the first upshift only moves VIRTUAL_GEAR to 0,
@@ -131,7 +130,6 @@ Partial Public Class IVMBGearbox
                 If VIRTUAL_GEAR <= -1 Then
                     VIRTUAL_GEAR = -1
                 End If
-                s = CURRENT_GEAR
                 ' Same rule as the keyboard downshift. Stop at 0 because the Byte cannot hold -1,
                 ' after VIRTUAL_GEAR has already moved toward reverse.
                 If CURRENT_GEAR <= 0 Then
@@ -146,7 +144,6 @@ Partial Public Class IVMBGearbox
     End Sub
 
     Private Sub IVMBGearbox_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
-        Dim Points As New Collections.ObjectModel.Collection(Of Vector3)
         ' While mapping, every key except Enter is captured and nothing else runs. Enter passes
         ' through so mapThisKey can read it as the confirmation, which also means Enter can never
         ' be mapped.
@@ -197,8 +194,6 @@ Partial Public Class IVMBGearbox
 
         End If
         Game.Console.Print("GOT: " & soundindex & " " & soundID)
-
-        Dim p As Integer = 0
 
     End Sub
     Sub StopAndReleaseSound(ByVal soundIndex As Integer)
@@ -282,7 +277,6 @@ Partial Public Class IVMBGearbox
                     VIRTUAL_GEAR = -1
 
                 End If
-                Dim s As Integer = CURRENT_GEAR
                 ' Return at 0 before subtracting, because CURRENT_GEAR is a Byte and 0 - 1 cannot
                 ' be stored back into it. VIRTUAL_GEAR was already lowered, so from N (0, 0) this
                 ' step gives R (0, -1).
@@ -320,7 +314,6 @@ Partial Public Class IVMBGearbox
             Dim _direction = Functions.GetFloat(4296, Vehicle.MemoryAddress)
             Dim CurrentRPM = Functions.GetFloat(4324, Vehicle.MemoryAddress)
             Dim CurrentSpeed = Functions.GetFloat(4336, Vehicle.MemoryAddress)
-            Dim RESET_POWER = False
             Dim isOnWheels As Boolean = Player.Character.CurrentVehicle.isOnAllWheels
             Dim VERIFIER As Boolean
             Dim CurrentGear As Byte = Functions.GetByte(4320, Vehicle.MemoryAddress)
@@ -622,8 +615,6 @@ DETECT:
         If SoundIndex = -1 Then
             Return
         End If
-
-        Dim Position As Vector3 = Player.Character.Position
 
         If sound = "" Then
             If Player.Character.isSittingInVehicle() Then
@@ -951,8 +942,6 @@ DETECT:
             Else
                 GUI_SPEED.Text = SPEED
             End If
-
-            Dim _7948 As Byte = Functions.GetByte(4948, Vehicle.MemoryAddress)
 
         End If
     End Sub

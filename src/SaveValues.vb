@@ -39,7 +39,7 @@ Public Class SaveValues
         Dim value As Single
         For Each param In SavedParameters
             value = SavedValues(index)
-            Functions.SetVehicleFloat(param, Common.getCarHandle(TargetVehicle), value)
+            Functions.SetVehicleFloat(param, handle, value)
             index += 1
         Next
         [Function].Call("FIX_CAR", TargetVehicle)

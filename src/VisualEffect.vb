@@ -26,11 +26,7 @@ Public Class VisualEffect
     ''' through this class.
     ''' </summary>
     Public Shared Sub Trigger(EffectName As String, Position As GTA.Vector3, Optional ByVal Size As Single = 1.0!)
-        Dim Message As Integer
-        Message = [Function].Call(Of Integer)("TRIGGER_PTFX", EffectName, Position.X, Position.Y, Position.Z, 0.0F, 0.2F, 0.2F, Size)
-        If Not Message = -1 Then
-            Message = 0
-        End If
+        [Function].Call(Of Integer)("TRIGGER_PTFX", EffectName, Position.X, Position.Y, Position.Z, 0.0F, 0.2F, 0.2F, Size)
     End Sub
 
     ''' <summary>
@@ -47,7 +43,6 @@ Public Class VisualEffect
 
         If Not Message = -1 Then
             Me.Handle = Message
-            Message = 0
         End If
     End Sub
 
@@ -77,7 +72,6 @@ Public Class VisualEffect
         Message = [Function].Call(Of Integer)("START_PTFX_ON_OBJ", EffectName, ObjectName, Offset.X, Offset.Y, Offset.Z, 0.0F, 0.0F, 0.0F, EffectSize)
         If Not Message = -1 Then
             Me.Handle = Message
-            Message = 0
         End If
     End Sub
 
