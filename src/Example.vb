@@ -260,11 +260,11 @@ Public Class Example
     Public Sub blockWheels(address As Integer, Power As Single)
         Dim lockedGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.GearAuto, address)
         If lockedGear = 0 Then
-            Functions.SetFloat(5752, address, Power)
-            Functions.SetFloat(6488, address, Power)
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel0BlockStrength, address, Power)
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel2BlockStrength, address, Power)
         End If
-        Functions.SetFloat(6120, address, Power)
-        Functions.SetFloat(6856, address, Power)
+        Functions.SetFloat(CVehicle.EntityOffset.Wheel1BlockStrength, address, Power)
+        Functions.SetFloat(CVehicle.EntityOffset.Wheel3BlockStrength, address, Power)
     End Sub
 
     ''' <summary>
@@ -280,8 +280,8 @@ Public Class Example
             Functions.SetFloat(CAutomobile.WheelOffset.WheelFriction + CAutomobile.SelectedWheel.RearLeft, Driver.MemoryAddress, 4.9)
             Functions.SetFloat(CAutomobile.WheelOffset.WheelFriction + CAutomobile.SelectedWheel.FrontRight, Driver.MemoryAddress, 3.9)
             Functions.SetFloat(CAutomobile.WheelOffset.WheelFriction + CAutomobile.SelectedWheel.RearRight, Driver.MemoryAddress, 4.9)
-            Functions.SetFloat(6120, Driver.MemoryAddress, 0.5)
-            Functions.SetFloat(6856, Driver.MemoryAddress, 0.5)
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel1BlockStrength, Driver.MemoryAddress, 0.5)
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel3BlockStrength, Driver.MemoryAddress, 0.5)
             Game.DisplayText(1)
         ElseIf relSpeed > 50 Then
 

@@ -371,8 +371,8 @@ Public Class GtaJoypad
                         RaiseEvent ButtonDown(8)
                     End If
                 End If
-            ' Mask &H100 (JOY_BUTTON_SELECT) is matched literally and sets SelectPressed with index 9.
-            Case 256 'Back Button
+            ' JOY_BUTTON_SELECT sets SelectPressed with index 9.
+            Case JOY_BUTTON_SELECT 'Back Button
                 If joyStickInfo.dwButtonNumber = 1 Then
                     If SelectPressed = False Then
                         SelectPressed = True
@@ -573,7 +573,7 @@ Public Class GtaJoypad
             Case JOY_BUTTON_RIGHT_2
             Case JOY_BUTTON_LEFT_1
             Case JOY_BUTTON_RIGHT_1
-            Case 256
+            Case JOY_BUTTON_SELECT
             Case JOY_BUTTON_START
             Case JOY_BUTTON8
             Case 2048

@@ -302,21 +302,21 @@ Partial Public Class IVMBGearbox
 
     End Sub
     Public Sub setCurrentGear(ByVal address As Integer, ByVal gear As Integer)
-        Functions.SetByte(4320, address, gear)
+        Functions.SetByte(CVehicle.VehicleOffset.CurrentGear, address, gear)
     End Sub
     Public Sub improveAutomatic()
-        ' Runs only with the custom automatic on and manual mode off. It drives the byte at 4320,
+        ' Runs only with the custom automatic on and manual mode off. It drives the CurrentGear byte,
         ' the one setCurrentGear writes, from RPM thresholds, then resyncs both gear counters at
         ' DETECT.
         If Player.Character.isSittingInVehicle = True And AUTO_HELPER = True And GEAR_ENABLED = False Then
             Dim Vehicle As GTA.Vehicle = Player.Character.CurrentVehicle
 
-            Dim _direction = Functions.GetFloat(4296, Vehicle.MemoryAddress)
-            Dim CurrentRPM = Functions.GetFloat(4324, Vehicle.MemoryAddress)
-            Dim CurrentSpeed = Functions.GetFloat(4336, Vehicle.MemoryAddress)
+            Dim _direction = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Vehicle.MemoryAddress)
+            Dim CurrentRPM = Functions.GetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress)
+            Dim CurrentSpeed = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
             Dim isOnWheels As Boolean = Player.Character.CurrentVehicle.isOnAllWheels
             Dim VERIFIER As Boolean
-            Dim CurrentGear As Byte = Functions.GetByte(4320, Vehicle.MemoryAddress)
+            Dim CurrentGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
 
             ' The threshold follows the gear the game reports. Gear 0, or a gear past the end of
             ' GEARS, keeps the last threshold: with 5 entries, gear 5 is out of range.
@@ -338,10 +338,10 @@ Partial Public Class IVMBGearbox
 
                 If CurrentGear <> CURRENT_GEAR Then
                     If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
-                        Functions.SetFloat(4324, Vehicle.MemoryAddress, 1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 1)
                     End If
 
-                    Functions.SetFloat(4324, Vehicle.MemoryAddress, 0.1)
+                    Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 0.1)
                 End If
 
                 VERIFIER = True
@@ -350,9 +350,9 @@ Partial Public Class IVMBGearbox
                 VERIFIER = True
                 If CurrentGear <> CURRENT_GEAR Then
                     If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
-                        Functions.SetFloat(4324, Vehicle.MemoryAddress, 1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 1)
                     End If
-                    Functions.SetByte(4320, Vehicle.MemoryAddress, CURRENT_GEAR)
+                    Functions.SetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress, CURRENT_GEAR)
                 End If
             Else
                 VERIFIER = False
@@ -363,12 +363,12 @@ Partial Public Class IVMBGearbox
                 CURRENT_GEAR = GEAR_MAX
             End If
             If VERIFIER = True Then
-                Functions.SetFloat(4336, Vehicle.MemoryAddress, 1)
+                Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, 1)
 
             End If
             ' Values at or beyond the Single limits, infinities included, count as 0 before the
             ' comparison with SHIFT_FRICTION.
-            Dim SPEED = Single.Parse(Functions.GetFloat(1896, Vehicle.MemoryAddress))
+            Dim SPEED = Single.Parse(Functions.GetFloat(CVehicle.EntityOffset.CurrentFrictionAmount, Vehicle.MemoryAddress))
             SPEED = Math.Round(SPEED, 5)
             If SPEED >= Single.MaxValue Then
                 SPEED = 0
@@ -414,7 +414,7 @@ Partial Public Class IVMBGearbox
                     Else
                         ' In the top gear the game byte is rewritten on each call to hold it at
                         ' CURRENT_GEAR.
-                        Functions.SetByte(4320, Vehicle.MemoryAddress, CURRENT_GEAR)
+                        Functions.SetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress, CURRENT_GEAR)
                     End If
                 End If
 
@@ -440,7 +440,7 @@ Partial Public Class IVMBGearbox
                         If CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then 'ondownshift
                             Functions.SetFloat(1672, Vehicle.MemoryAddress, GEAR_SWITCH_RPM)
 
-                            Functions.SetFloat(4324, Vehicle.MemoryAddress, GEAR_SWITCH_RPM)
+                            Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, GEAR_SWITCH_RPM)
                         End If
                     End If
                 End If
@@ -452,7 +452,7 @@ Partial Public Class IVMBGearbox
 ' it, apart from the direction overrides below.
 DETECT:
 
-            CurrentGear = Functions.GetByte(4320, Vehicle.MemoryAddress)
+            CurrentGear = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
             If CurrentGear >= GEAR_MAX Then
                 If CurrentRPM >= 0.95 Then
 
@@ -460,7 +460,7 @@ DETECT:
 
 
             End If
-            CURRENT_GEAR = Functions.GetByte(4320, Vehicle.MemoryAddress)
+            CURRENT_GEAR = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
             VIRTUAL_GEAR = CURRENT_GEAR
 
             ' On all wheels, a 0 byte with _direction 1 is shown as gear 1. A _direction of -1
@@ -494,7 +494,7 @@ DETECT:
     Public Sub hookDefaultGearbox()
         If (Player.Character.isSittingInVehicle) Then
             Dim Vehicle As GTA.Vehicle = Player.Character.CurrentVehicle
-            Dim CG As Byte = Functions.GetByte(4320, Vehicle.MemoryAddress)
+            Dim CG As Byte = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
 
             ' Any change of the game's gear byte, up or down, plays the shift animation and sound
             ' once and restarts the clock AnimateGearbox uses.
@@ -545,7 +545,7 @@ DETECT:
         If HORN_SOUND <> "" Then
             Dim Vehicle As GTA.Vehicle = Player.Character.CurrentVehicle
 
-            Functions.SetByte(4924, Vehicle.MemoryAddress, 0)
+            Functions.SetByte(CVehicle.VehicleOffset.Horn, Vehicle.MemoryAddress, 0)
 
 
             ' isPlaying makes this edge-triggered: one bystander reaction and one sound per press,
@@ -594,7 +594,7 @@ DETECT:
                 gearSound(HORN_SOUND, soundID2)
 
             ElseIf Not Game.isGameKeyPressed(CType(54, GTA.GameKey)) And isPlaying Then
-                Functions.SetByte(4924, Vehicle.MemoryAddress, 0)
+                Functions.SetByte(CVehicle.VehicleOffset.Horn, Vehicle.MemoryAddress, 0)
                 isPlaying = False
                 gearSound(" ", soundID2)
 
@@ -643,14 +643,14 @@ DETECT:
 
 
     ''' <summary>
-    ''' One surface byte per wheel at 3028 + wheel * 4, so wheels 0 to 3 read 3028, 3032, 3036 and
-    ''' 3040. Surfaces other than grass, mud and sand return 1, which leaves the divided value in
+    ''' One surface byte per wheel at WheelSurface + wheel * 4, so wheels 0 to 3 read 3028, 3032, 3036
+    ''' and 3040. Surfaces other than grass, mud and sand return 1, which leaves the divided value in
     ''' TractionControl unchanged. A zero surface value makes that Single division give infinity,
     ''' not an exception.
     ''' </summary>
     Public Function getOffRoadFix(ByVal add As Integer, ByVal wheel As Integer) As Single
         Dim _return As Single = 1
-        Select Case CType(Functions.GetByte(3028 + (wheel * 4), add), CVehicle.WheelSurface)
+        Select Case CType(Functions.GetByte(CVehicle.VehicleOffset.WheelSurface + (wheel * 4), add), CVehicle.WheelSurface)
             Case CVehicle.WheelSurface.Grass
                 _return = TRACTION_GRASS
             Case CVehicle.WheelSurface.Mud
@@ -679,10 +679,10 @@ DETECT:
         If Player.Character.isSittingInVehicle = True And TRACTION_ON = True Then
             Dim Vehicle As GTA.Vehicle = Player.Character.CurrentVehicle
             Dim CurSpd As Single = Player.Character.CurrentVehicle.Speed * 3.6
-            Dim TF0 As Single = Functions.GetFloat(5752, Vehicle.MemoryAddress)
-            Dim TF1 As Single = Functions.GetFloat(6120, Vehicle.MemoryAddress)
-            Dim TF2 As Single = Functions.GetFloat(6488, Vehicle.MemoryAddress)
-            Dim TF3 As Single = Functions.GetFloat(6856, Vehicle.MemoryAddress)
+            Dim TF0 As Single = Functions.GetFloat(CVehicle.EntityOffset.Wheel0BlockStrength, Vehicle.MemoryAddress)
+            Dim TF1 As Single = Functions.GetFloat(CVehicle.EntityOffset.Wheel1BlockStrength, Vehicle.MemoryAddress)
+            Dim TF2 As Single = Functions.GetFloat(CVehicle.EntityOffset.Wheel2BlockStrength, Vehicle.MemoryAddress)
+            Dim TF3 As Single = Functions.GetFloat(CVehicle.EntityOffset.Wheel3BlockStrength, Vehicle.MemoryAddress)
             Dim CurCoef As Single = Functions.GetFloat(1924, Vehicle.MemoryAddress)
 
             ' Inside the coefficient window and above TRACTION_MIN_SPD, the wheels are held at 0.1
@@ -697,16 +697,16 @@ DETECT:
                 Dim Road2Fix As Single = getOffRoadFix(Vehicle.MemoryAddress, 2)
                 Dim Road3Fix As Single = getOffRoadFix(Vehicle.MemoryAddress, 3)
 
-                Functions.SetFloat(5448, Vehicle.MemoryAddress, TRACTION_FIX_FRONT / Road0Fix)
-                Functions.SetFloat(5816, Vehicle.MemoryAddress, TRACTION_FIX_REAR / Road1Fix)
-                Functions.SetFloat(6184, Vehicle.MemoryAddress, TRACTION_FIX_FRONT / Road2Fix)
-                Functions.SetFloat(6552, Vehicle.MemoryAddress, TRACTION_FIX_REAR / Road3Fix)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel0Friction, Vehicle.MemoryAddress, TRACTION_FIX_FRONT / Road0Fix)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel1Friction, Vehicle.MemoryAddress, TRACTION_FIX_REAR / Road1Fix)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel2Friction, Vehicle.MemoryAddress, TRACTION_FIX_FRONT / Road2Fix)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel3Friction, Vehicle.MemoryAddress, TRACTION_FIX_REAR / Road3Fix)
             ElseIf CurCoef <= TRACTION_MIN_COEF And CurSpd >= TRACTION_MIN_SPD And VIRTUAL_GEAR <> 0 Then
                 blockWheels(Vehicle.MemoryAddress, 0)
-                Functions.SetFloat(5448, Vehicle.MemoryAddress, TRACTION_FIRST)
-                Functions.SetFloat(5816, Vehicle.MemoryAddress, TRACTION_FIRST)
-                Functions.SetFloat(6184, Vehicle.MemoryAddress, TRACTION_FIRST)
-                Functions.SetFloat(6552, Vehicle.MemoryAddress, TRACTION_FIRST)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel0Friction, Vehicle.MemoryAddress, TRACTION_FIRST)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel1Friction, Vehicle.MemoryAddress, TRACTION_FIRST)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel2Friction, Vehicle.MemoryAddress, TRACTION_FIRST)
+                Functions.SetFloat(CVehicle.EntityOffset.Wheel3Friction, Vehicle.MemoryAddress, TRACTION_FIRST)
             End If
 
         End If
@@ -724,14 +724,14 @@ DETECT:
 
             Dim VERIFIER As Boolean = False
 
-            Dim CurrentGear As Byte = Functions.GetByte(4320, Vehicle.MemoryAddress)
-            Dim CurrentSpeed = Functions.GetFloat(4336, Vehicle.MemoryAddress)
-            Dim CurrentRPM = Functions.GetFloat(4324, Vehicle.MemoryAddress)
-            Dim _direction = Functions.GetFloat(4296, Vehicle.MemoryAddress)
+            Dim CurrentGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
+            Dim CurrentSpeed = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
+            Dim CurrentRPM = Functions.GetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress)
+            Dim _direction = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Vehicle.MemoryAddress)
 
             ' On entering a different vehicle, gears reset to neutral and the vehicle's traction
             ' value is saved as TRACTION_FIRST before this method writes to it. Then the INI for
-            ' the new model is loaded. The byte at 4948 picks which offset is saved, the same byte
+            ' the new model is loaded. The GearAuto byte picks which offset is saved, the same byte
             ' blockWheels checks.
             If prevCar <> Player.Character.CurrentVehicle Then
                 CURRENT_GEAR = 0
@@ -740,10 +740,10 @@ DETECT:
                 prevCar = Player.Character.CurrentVehicle
                 If TRACTION_SAVED = False Then
                     TRACTION_SAVED = True
-                    If Functions.GetByte(4948, Vehicle.MemoryAddress) = 1 Then
-                        TRACTION_FIRST = Functions.GetFloat(5816, Vehicle.MemoryAddress)
+                    If Functions.GetByte(CVehicle.VehicleOffset.GearAuto, Vehicle.MemoryAddress) = 1 Then
+                        TRACTION_FIRST = Functions.GetFloat(CVehicle.EntityOffset.Wheel1Friction, Vehicle.MemoryAddress)
                     Else
-                        TRACTION_FIRST = Functions.GetFloat(5448, Vehicle.MemoryAddress)
+                        TRACTION_FIRST = Functions.GetFloat(CVehicle.EntityOffset.Wheel0Friction, Vehicle.MemoryAddress)
                     End If
                 End If
 
@@ -765,7 +765,7 @@ DETECT:
                     hookDefaultGearbox()
 
                 Else
-                    CURRENT_GEAR = Functions.GetByte(4320, Vehicle.MemoryAddress)
+                    CURRENT_GEAR = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
 
 
                     hookDefaultGearbox()
@@ -775,7 +775,7 @@ DETECT:
                 ' In manual mode the chosen gear is pushed into the game's byte only at 5 km/h or
                 ' less. At speed it is written only by the branches below.
                 If Player.Character.CurrentVehicle.Speed * 3.6 <= 5 Then 'stop
-                    Functions.SetByte(4320, Vehicle.MemoryAddress, CURRENT_GEAR)
+                    Functions.SetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress, CURRENT_GEAR)
                 End If
                 If GEAR_ENABLED Then
 
@@ -789,10 +789,10 @@ DETECT:
 
                         If CurrentGear <> CURRENT_GEAR Then
                             If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
-                                Functions.SetFloat(4324, Vehicle.MemoryAddress, 1)
+                                Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 1)
                             End If
 
-                            Functions.SetFloat(4324, Vehicle.MemoryAddress, 0.1)
+                            Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 0.1)
                         End If
 
                         VERIFIER = True
@@ -800,9 +800,9 @@ DETECT:
                         VERIFIER = True
                         If CurrentGear <> CURRENT_GEAR Then
                             If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
-                                Functions.SetFloat(4324, Vehicle.MemoryAddress, 1)
+                                Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 1)
                             End If
-                            Functions.SetByte(4320, Vehicle.MemoryAddress, CURRENT_GEAR)
+                            Functions.SetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress, CURRENT_GEAR)
                         End If
                     Else
                         VERIFIER = False
@@ -811,28 +811,28 @@ DETECT:
 
                     If VERIFIER = True Then
 
-                        Functions.SetFloat(4336, Vehicle.MemoryAddress, 1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, 1)
 
 
                     End If
 
                     ' The first matching branch wins. Reverse with _direction 1 cuts the value
-                    ' read as CurrentRPM, sets 4336 to -1 and holds the wheels at 1, before the
+                    ' read as CurrentRPM, sets GearForce to -1 and holds the wheels at 1, before the
                     ' neutral case is tested.
                     If _direction = 1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
 
-                        Functions.SetFloat(4324, Vehicle.MemoryAddress, 0)
-                        Functions.SetFloat(4336, Vehicle.MemoryAddress, -1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 0)
+                        Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, -1)
                         blockWheels(Vehicle.MemoryAddress, 1)
                     ElseIf (_direction = 1 Or _direction = -1) And CURRENT_GEAR = 0 And VIRTUAL_GEAR = 0 Then
 
 
-                        ' In neutral, 4336 is zeroed, and past the threshold the RPM is pinned at
+                        ' In neutral, GearForce is zeroed, and past the threshold the RPM is pinned at
                         ' 1. The wheels are held at 0.7 under 15 km/h and at 0.29 above that.
                         If _direction = 1 Or _direction = -1 Then
-                            Functions.SetFloat(4336, Vehicle.MemoryAddress, 0)
+                            Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, 0)
                             If CurrentRPM >= AUTOMATIC_SHIFT_AT Then
-                                Functions.SetFloat(4324, Vehicle.MemoryAddress, 1)
+                                Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 1)
                                 Functions.SetFloat(1672, Vehicle.MemoryAddress, 1)
                             End If
                         End If
@@ -845,8 +845,8 @@ DETECT:
                         blockWheels(Vehicle.MemoryAddress, 0)
                     ElseIf _direction = -1 And CURRENT_GEAR > 0 And Player.Character.CurrentVehicle.Speed * 3.6 < 10 Then
 
-                        Functions.SetFloat(4324, Vehicle.MemoryAddress, 0.1)
-                        Functions.SetFloat(4336, Vehicle.MemoryAddress, -1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 0.1)
+                        Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, -1)
                         blockWheels(Vehicle.MemoryAddress, 2)
                     ElseIf _direction = -1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
                         blockWheels(Vehicle.MemoryAddress, 0)
@@ -862,8 +862,8 @@ DETECT:
                         If _direction = 1 And CURRENT_GEAR > 2 And Player.Character.CurrentVehicle.Speed * 3.6 < 30 And Player.Character.CurrentVehicle.Speed > 0 Then
                             'check the speed
                             If Common.getRandomIntegerInRange(0, 100) > 50 And ENGINE_BLOCK = False And ENGINE_OFF = False And ENGINE_ON_DELAY < Common.getTimerA() Then
-                                Functions.SetFloat(4324, Vehicle.MemoryAddress, 0)
-                                Functions.SetFloat(4336, Vehicle.MemoryAddress, 0)
+                                Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress, 0)
+                                Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress, 0)
                                 ENGINE_BLOCK = True
                                 If Common.getRandomIntegerInRange(0, 100) > 60 And CurrentRPM < 0.3 Then
                                     Player.Character.CurrentVehicle.EngineRunning = False
@@ -947,19 +947,19 @@ DETECT:
     End Sub
 
     ''' <summary>
-    ''' Writes Power to the four offsets TractionControl reads as TF0 to TF3. 6120 and 6856 are
-    ''' always written, while 5752 and 6488 are written only when the byte at 4948 is 0. Callers
-    ''' pass 0 to release.
+    ''' Writes Power to the four BlockStrength offsets TractionControl reads as TF0 to TF3. Wheels 1
+    ''' and 3 are always written, while wheels 0 and 2 are written only when the GearAuto byte is 0.
+    ''' Callers pass 0 to release.
     ''' </summary>
     Public Sub blockWheels(ByVal address As Integer, ByVal Power As Single)
-        Dim _drive As Byte = Functions.GetByte(4948, address)
+        Dim _drive As Byte = Functions.GetByte(CVehicle.VehicleOffset.GearAuto, address)
         If _drive = 0 Then
-            Functions.SetFloat(5752, address, Power) 'initial max fwd dr  - back
-            Functions.SetFloat(6488, address, Power) 'initial max fwd dr  - back
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel0BlockStrength, address, Power) 'initial max fwd dr  - back
+            Functions.SetFloat(CVehicle.EntityOffset.Wheel2BlockStrength, address, Power) 'initial max fwd dr  - back
         End If
 
-        Functions.SetFloat(6120, address, Power) 'back
-        Functions.SetFloat(6856, address, Power) 'back
+        Functions.SetFloat(CVehicle.EntityOffset.Wheel1BlockStrength, address, Power) 'back
+        Functions.SetFloat(CVehicle.EntityOffset.Wheel3BlockStrength, address, Power) 'back
     End Sub
 
     Private MAPPING_ON As Boolean
