@@ -20,11 +20,11 @@ Module Common
         Return CInt(iMouseWheel.Value)
     End Function
     Public Function getMousePosition() As GTA.Vector2
-        Dim iMouseWheel As New GTA.Native.Pointer(GetType(Single))
-        Dim iMouseWheel2 As New GTA.Native.Pointer(GetType(Single))
+        Dim iMouseX As New GTA.Native.Pointer(GetType(Single))
+        Dim iMouseY As New GTA.Native.Pointer(GetType(Single))
         ' X arrives through the first out pointer and Y through the second.
-        GTA.Native.Function.Call(Of Int32)("GET_MOUSE_POSITION", iMouseWheel, iMouseWheel2)
-        Return New GTA.Vector2(CSng(iMouseWheel.Value), CSng(iMouseWheel2.Value))
+        GTA.Native.Function.Call(Of Int32)("GET_MOUSE_POSITION", iMouseX, iMouseY)
+        Return New GTA.Vector2(CSng(iMouseX.Value), CSng(iMouseY.Value))
     End Function
     Public Function getRandomIntegerInRange(Low As Int32, High As Int32) As Integer
         Dim RandResults As New GTA.Native.Pointer(GetType(Integer))

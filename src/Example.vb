@@ -134,7 +134,7 @@ Public Class Example
         If Not Player.Character.isSittingInVehicle Then Exit Sub
         Dim Driver As GTA.base.iAddressableObject = Player.Character.CurrentVehicle
 
-        Dim speed As Single
+        Dim direction As Single
         Dim prevGear As Byte
         Dim power As Single
         Dim forceBlock As Boolean
@@ -144,7 +144,7 @@ Public Class Example
 
         prevGear = Functions.GetByte(CVehicle.VehicleOffset.GearCurr, Driver.MemoryAddress)
         power = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Driver.MemoryAddress)
-        speed = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Driver.MemoryAddress)
+        direction = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Driver.MemoryAddress)
 
         ' When the gearbox is off, the game's own gear is mirrored so the HUD still shows it.
         If GEAR_ENABLED = False Then
@@ -191,18 +191,18 @@ Public Class Example
             ' Only the first matching branch runs, checked top-down. In reverse with accPedal2 at
             ' 1, RPM and force are zeroed and the wheels get 1. In neutral with ±1, force is
             ' zeroed and the wheels get 0.7 below 15 km/h, else 0.29.
-            If speed = 1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
+            If direction = 1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
                 Functions.SetFloat(CVehicle.VehicleOffset.engineRPM, Driver.MemoryAddress, 0)
                 Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Driver.MemoryAddress, 0)
                 blockWheels(Driver.MemoryAddress, 1)
-            ElseIf (speed = 1 Or speed = -1) And CURRENT_GEAR = 0 And VIRTUAL_GEAR = 0 Then
-                If speed = 1 Or speed = -1 Then Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Driver.MemoryAddress, 0)
+            ElseIf (direction = 1 Or direction = -1) And CURRENT_GEAR = 0 And VIRTUAL_GEAR = 0 Then
+                If direction = 1 Or direction = -1 Then Functions.SetFloat(CVehicle.VehicleOffset.GearForce, Driver.MemoryAddress, 0)
                 If Player.Character.CurrentVehicle.Speed * 3.6 < 15 Then blockWheels(Driver.MemoryAddress, 0.7) Else blockWheels(Driver.MemoryAddress, 0.29)
-            ElseIf speed >= 0 And CURRENT_GEAR = 1 Then
+            ElseIf direction >= 0 And CURRENT_GEAR = 1 Then
                 blockWheels(Driver.MemoryAddress, 0)
-            ElseIf speed = -1 And CURRENT_GEAR > 0 Then
+            ElseIf direction = -1 And CURRENT_GEAR > 0 Then
                 blockWheels(Driver.MemoryAddress, 1)
-            ElseIf speed = -1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
+            ElseIf direction = -1 And CURRENT_GEAR = 0 And VIRTUAL_GEAR = -1 Then
                 blockWheels(Driver.MemoryAddress, 0)
 
             End If

@@ -313,7 +313,7 @@ Partial Public Class IVMBGearbox
 
             Dim _direction = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Vehicle.MemoryAddress)
             Dim CurrentRPM = Functions.GetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress)
-            Dim CurrentSpeed = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
+            Dim CurrentGearForce = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
             Dim isOnWheels As Boolean = Player.Character.CurrentVehicle.isOnAllWheels
             Dim VERIFIER As Boolean
             Dim CurrentGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
@@ -334,7 +334,7 @@ Partial Public Class IVMBGearbox
             If LAST_DIRECTION <> _direction Then
                 LAST_DIRECTION = _direction
             End If
-            If CurrentSpeed < 0.22 And CurrentSpeed > 0.1 And CURRENT_GEAR <> 0 Then    '1st GEAR
+            If CurrentGearForce < 0.22 And CurrentGearForce > 0.1 And CURRENT_GEAR <> 0 Then    '1st GEAR
 
                 If CurrentGear <> CURRENT_GEAR Then
                     If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
@@ -346,7 +346,7 @@ Partial Public Class IVMBGearbox
 
                 VERIFIER = True
 
-            ElseIf CurrentSpeed >= 0.96 And CURRENT_GEAR <> 0 Then
+            ElseIf CurrentGearForce >= 0.96 And CURRENT_GEAR <> 0 Then
                 VERIFIER = True
                 If CurrentGear <> CURRENT_GEAR Then
                     If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
@@ -368,13 +368,13 @@ Partial Public Class IVMBGearbox
             End If
             ' Values at or beyond the Single limits, infinities included, count as 0 before the
             ' comparison with SHIFT_FRICTION.
-            Dim SPEED = Single.Parse(Functions.GetFloat(CVehicle.EntityOffset.CurrentFrictionAmount, Vehicle.MemoryAddress))
-            SPEED = Math.Round(SPEED, 5)
-            If SPEED >= Single.MaxValue Then
-                SPEED = 0
+            Dim FRICTION = Single.Parse(Functions.GetFloat(CVehicle.EntityOffset.CurrentFrictionAmount, Vehicle.MemoryAddress))
+            FRICTION = Math.Round(FRICTION, 5)
+            If FRICTION >= Single.MaxValue Then
+                FRICTION = 0
             End If
-            If SPEED <= Single.MinValue Then
-                SPEED = 0
+            If FRICTION <= Single.MinValue Then
+                FRICTION = 0
             End If
             Dim Health As Integer = Functions.GetByte(3940, Vehicle.MemoryAddress)
             If CurrentRPM >= AUTOMATIC_SHIFT_AT Then
@@ -389,7 +389,7 @@ Partial Public Class IVMBGearbox
                         If CurrentRPM >= AUTOMATIC_SHIFT_AT And Player.Character.CurrentVehicle.Speed * 3.6 > 5 And Health < 100 And isOnWheels = True Then ' Upshifting
                             ' Over the friction limit the shift is skipped for this call.
                             ' LAST_TIME is left unchanged, so the next call can try again.
-                            If SUPER_CAR = True And SPEED > SHIFT_FRICTION Then
+                            If SUPER_CAR = True And FRICTION > SHIFT_FRICTION Then
                                 GoTo DETECT
                             End If
 
@@ -725,7 +725,7 @@ DETECT:
             Dim VERIFIER As Boolean = False
 
             Dim CurrentGear As Byte = Functions.GetByte(CVehicle.VehicleOffset.CurrentGear, Vehicle.MemoryAddress)
-            Dim CurrentSpeed = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
+            Dim CurrentGearForce = Functions.GetFloat(CVehicle.VehicleOffset.GearForce, Vehicle.MemoryAddress)
             Dim CurrentRPM = Functions.GetFloat(CVehicle.VehicleOffset.engineRPM, Vehicle.MemoryAddress)
             Dim _direction = Functions.GetFloat(CVehicle.VehicleOffset.accPedal2, Vehicle.MemoryAddress)
 
@@ -785,7 +785,7 @@ DETECT:
                         End If
                     End If
 
-                    If CurrentSpeed < 0.22 And CurrentSpeed > 0.1 And CURRENT_GEAR <> 0 Then    '1st GEAR
+                    If CurrentGearForce < 0.22 And CurrentGearForce > 0.1 And CURRENT_GEAR <> 0 Then    '1st GEAR
 
                         If CurrentGear <> CURRENT_GEAR Then
                             If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
@@ -796,7 +796,7 @@ DETECT:
                         End If
 
                         VERIFIER = True
-                    ElseIf CurrentSpeed >= 0.96 And CURRENT_GEAR <> 0 Then
+                    ElseIf CurrentGearForce >= 0.96 And CURRENT_GEAR <> 0 Then
                         VERIFIER = True
                         If CurrentGear <> CURRENT_GEAR Then
                             If CurrentGear > CURRENT_GEAR And CURRENT_GEAR >= 1 And CURRENT_GEAR <= 10 Then
